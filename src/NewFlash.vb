@@ -1028,7 +1028,7 @@ Public Class NewFlash : Inherits Script
                     ' not react to the same hit.
                     If Native.Function.Call(Of Boolean)("HAS_CHAR_BEEN_DAMAGED_BY_CHAR", ped, Player.Character) Then
 
-                        If Player.Character.Weapons.Current = Weapon.Unarmed Then
+                        If Player.Character.Weapons.Current = Weapon.Unarmed AndAlso Not TimeScaleOn Then
                             If Native.Function.Call(Of Boolean)("IS_CHAR_DEAD", ped) = False Then
                                 Native.Function.Call("CLEAR_CHAR_LAST_DAMAGE_ENTITY", ped)
                                 ped.ForceRagdoll(100, True)
