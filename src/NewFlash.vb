@@ -307,6 +307,11 @@ Public Class NewFlash : Inherits Script
                     msg("Wind Power Activated!", 2000)
                 Else
                     msg("Wind Power Deactivated!", 2000)
+                    ' The tornado and the cyclone sound need wind, so they end with it. Collision
+                    ' comes back with the phasing check below.
+                    isTornadoActive = False
+                    Player.Character.Visible = True
+                    Native.Function.Call("stop_sound", soundID, "GENERAL_WEAPONS_ROCKET_LOOP", Player.Character)
                 End If
 
 
@@ -391,7 +396,7 @@ Public Class NewFlash : Inherits Script
                 msg("Cyclone Arms", 2000)
 
                 ' Same sound ID every tick. The stop below is reached only while wind is
-                ' active.
+                ' active, and turning wind off stops it in keyDown.
                 Native.Function.Call("PLAY_SOUND_FROM_PED", soundID, "GENERAL_WEAPONS_ROCKET_LOOP", Player.Character)
 
                 CycloneEffect(Player.Character)
@@ -905,9 +910,9 @@ Public Class NewFlash : Inherits Script
                 Native.Function.Call("Set_Char_Climb_Anim_Rate", Player.Character, PlayerSpeedValue)
 
                 Game.TimeScale = 1.0F
-                ' Stores 0 or -1 by the same conversion. The next time slow time is on,
-                ' Game.TimeScale takes that value instead of the 0.2 set in the constructor.
-                TimeScale = CInt(TimeScaleZero)
+                ' Back to the 0.2 slow-down set in the constructor for the next time slow time
+                ' is on.
+                TimeScale = 0.2
 
             End If
 

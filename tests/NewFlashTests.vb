@@ -124,10 +124,10 @@ Public Class NewFlashTests
     End Sub
 
     <Fact>
-    Public Sub SlowTimeStopsTheGameAndHitsHarder()
+    Public Sub SlowTimeSlowsTheGameAndHitsHarder()
         Start()
         Dim printed = Run("press M", "tick", "press R", "tick", "ped 2 0 0", "vehicle 5 0 0", "vehicle 50 0 0", "press LButton", "hit 1", "hit 2", "hit 3", "tick")
-        Assert.Equal(0.0F, Game.TimeScale)
+        Assert.Equal(0.2F, Game.TimeScale)
         Assert.Contains("SlowTime SpeedForce", printed)
         Assert.Contains("qub_merge_blue", printed)
         Assert.Equal(1200, World.GetAllPeds()(1).RagdollTime)
@@ -137,12 +137,14 @@ Public Class NewFlashTests
 
         Run("press R", "tick")
         Assert.Equal(1.0F, Game.TimeScale)
+        Run("press R", "tick")
+        Assert.Equal(0.2F, Game.TimeScale)
     End Sub
 
     <Fact>
     Public Sub MovingInStoppedTimeRunsAndStops()
         Start()
-        Run("press M", "tick", "press R", "tick", "down W", "tick")
+        Run("press M", "press R", "press M", "press M", "tick", "down W", "tick")
         Assert.Equal(37.5F, Player.Character.Velocity.X)
         Run("up W")
         Assert.Equal(0.0F, Player.Character.Velocity.X)
@@ -189,6 +191,8 @@ Public Class NewFlashTests
         Assert.Equal(0.0F, objects(1).Velocity.X)
 
         Assert.Contains("stop_sound", Run("press Q", "tick"))
+        Run("press Q", "tick")
+        Assert.Contains("stop_sound", Run("press T"))
     End Sub
 
     <Fact>
@@ -210,6 +214,12 @@ Public Class NewFlashTests
 
         Run("press G")
         Assert.True(Player.Character.Visible)
+
+        Run("press G", "press T")
+        Dim position = Player.Character.Position
+        Run("tick")
+        Assert.True(Player.Character.Visible)
+        Assert.Equal(position, Player.Character.Position)
     End Sub
 
     <Fact>
