@@ -45,7 +45,7 @@ Public Class NewFlash : Inherits Script
     ''' <summary>
     ''' Orbit speed in degrees per second.
     ''' </summary>
-    Private speed6 As Single = 1000.0F
+    Private orbitSpeed As Single = 1000.0F
     Private angle As Single = 180F
     ''' <summary>
     ''' Minimum ms between tornado damage hits.
@@ -1144,10 +1144,10 @@ Public Class NewFlash : Inherits Script
 
         If isTornadoActive Then
             With Player.Character
-                ' Advances speed6 degrees per second of frame time. At 1000 and a 0.016 s
+                ' Advances orbitSpeed degrees per second of frame time. At 1000 and a 0.016 s
                 ' frame the angle moves 16 degrees. One subtraction keeps it below 360 only
                 ' while a step stays under 360, which means a frame under 0.36 s.
-                angle += speed6 * Game.LastFrameTime
+                angle += orbitSpeed * Game.LastFrameTime
                 If (angle >= 360.0F) Then
                     angle -= 360.0F
                 End If
