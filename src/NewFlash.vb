@@ -414,9 +414,9 @@ Public Class NewFlash : Inherits Script
                             ' side gives a distance of about 10.05 and an offset of about 1.0,
                             ' so it is hit.
                             Dim distance As Double = ped.Position.DistanceTo(Player.Character.Position)
-                            Dim postion As Vector3 = Player.Character.Position +
+                            Dim aimPoint As Vector3 = Player.Character.Position +
                                 Player.Character.Direction * CSng(distance)
-                            If ped.Position.DistanceTo(postion) < 1.75 Then
+                            If ped.Position.DistanceTo(aimPoint) < 1.75 Then
                                 ped.ForceRagdoll(2000, True)
                                 ped.ApplyForce(Vector3.Multiply(Player.Character.Direction, 1.5F))
                                 Native.Function.Call("EXTINGUISH_CHAR_FIRE", ped)
@@ -434,9 +434,9 @@ Public Class NewFlash : Inherits Script
                             Exists(v) AndAlso v <> Player.Character.CurrentVehicle AndAlso v.isOnScreen AndAlso v.isOnFire Then
                             Dim position As Vector3 = v.Position
                             Dim distance As Single = position.DistanceTo(Player.Character.Position)
-                            Dim postion As Vector3 = Player.Character.Position +
+                            Dim aimPoint As Vector3 = Player.Character.Position +
                                     Player.Character.Direction * distance
-                            If position.DistanceTo(postion) < 1.75 Then
+                            If position.DistanceTo(aimPoint) < 1.75 Then
                                 v.ApplyForce(Vector3.Multiply(Player.Character.Direction, 0.75F))
                                 Native.Function.Call("EXTINGUISH_CAR_FIRE", v)
                             Else
@@ -447,42 +447,42 @@ Public Class NewFlash : Inherits Script
                                 Dim front As Vector3 = v.GetOffsetPosition(Vector3.RelativeFront * v.Model.GetDimensions().Y * 0.5F)
 
                                 distance = position.DistanceTo(Player.Character.Position)
-                                postion = Player.Character.Position +
+                                aimPoint = Player.Character.Position +
                                 Player.Character.Direction * distance
-                                If front.DistanceTo(postion) < 1.75 Then
+                                If front.DistanceTo(aimPoint) < 1.75 Then
                                     v.ApplyForce(Vector3.Multiply(Player.Character.Direction, 0.75F))
                                     Native.Function.Call("EXTINGUISH_CAR_FIRE", v)
                                 Else
                                     Dim back As Vector3 = v.GetOffsetPosition(Vector3.RelativeBack * v.Model.GetDimensions().Y * 0.5F)
 
                                     distance = position.DistanceTo(Player.Character.Position)
-                                    postion = Player.Character.Position +
+                                    aimPoint = Player.Character.Position +
                                     Player.Character.Direction * distance
-                                    If back.DistanceTo(postion) < 1.75 Then
+                                    If back.DistanceTo(aimPoint) < 1.75 Then
                                         v.ApplyForce(Vector3.Multiply(Player.Character.Direction, 0.75F))
                                         Native.Function.Call("EXTINGUISH_CAR_FIRE", v)
                                     Else
                                         Dim left As Vector3 = v.GetOffsetPosition(Vector3.RelativeLeft * v.Model.GetDimensions().X * 0.5F)
                                         distance = position.DistanceTo(Player.Character.Position)
-                                        postion = Player.Character.Position +
+                                        aimPoint = Player.Character.Position +
                                         Player.Character.Direction * distance
-                                        If left.DistanceTo(postion) < 1.75 Then
+                                        If left.DistanceTo(aimPoint) < 1.75 Then
                                             v.ApplyForce(Vector3.Multiply(Player.Character.Direction, 0.75F))
                                             Native.Function.Call("EXTINGUISH_CAR_FIRE", v)
                                         Else
                                             Dim right As Vector3 = v.GetOffsetPosition(Vector3.RelativeRight * v.Model.GetDimensions().X * 0.5F)
                                             distance = position.DistanceTo(Player.Character.Position)
-                                            postion = Player.Character.Position +
+                                            aimPoint = Player.Character.Position +
                                                 Player.Character.Direction * distance
-                                            If right.DistanceTo(postion) < 1.75 Then
+                                            If right.DistanceTo(aimPoint) < 1.75 Then
                                                 v.ApplyForce(Vector3.Multiply(Player.Character.Direction, 0.75F))
                                                 Native.Function.Call("EXTINGUISH_CAR_FIRE", v)
                                             Else
                                                 Dim top As Vector3 = v.GetOffsetPosition(Vector3.RelativeTop * v.Model.GetDimensions().Z * 0.5F)
                                                 distance = position.DistanceTo(Player.Character.Position)
-                                                postion = Player.Character.Position +
+                                                aimPoint = Player.Character.Position +
                                                     Player.Character.Direction * distance
-                                                If top.DistanceTo(postion) < 1.75 Then
+                                                If top.DistanceTo(aimPoint) < 1.75 Then
                                                     v.ApplyForce(Vector3.Multiply(Player.Character.Direction, 0.75F))
                                                     Native.Function.Call("EXTINGUISH_CAR_FIRE", v)
                                                 End If
@@ -508,10 +508,10 @@ Public Class NewFlash : Inherits Script
 
                         If Exists(o) Then
                             Dim distance As Double = o.Position.DistanceTo(Player.Character.Position)
-                            Dim postion As Vector3 = Player.Character.Position +
+                            Dim aimPoint As Vector3 = Player.Character.Position +
                                 Player.Character.Direction * CSng(distance)
 
-                            If o.Position.DistanceTo(postion) < 1.75 Then
+                            If o.Position.DistanceTo(aimPoint) < 1.75 Then
                                 ' Detached first so attached objects can be moved by the
                                 ' force.
                                 o.Detach()
@@ -559,17 +559,17 @@ Public Class NewFlash : Inherits Script
             If Speed1On OrElse Speed2On OrElse MaxSpeedOn Then
                 If Player.Character.isInWater Then
 
-                    Dim velocity2 As Vector3 = Player.Character.Velocity
+                    Dim velocity As Vector3 = Player.Character.Velocity
                     ' Later calls overwrite this one: 0.2 if in the air, 2.0 if swimming. All
                     ' three reuse X and Y read before the change.
-                    Native.Function.Call("SET_CHAR_VELOCITY", Player.Character, velocity2.X, velocity2.Y, 2.75)
+                    Native.Function.Call("SET_CHAR_VELOCITY", Player.Character, velocity.X, velocity.Y, 2.75)
 
                     If Player.Character.isInAir Then
-                        Native.Function.Call("SET_CHAR_VELOCITY", Player.Character, velocity2.X, velocity2.Y, 0.2)
+                        Native.Function.Call("SET_CHAR_VELOCITY", Player.Character, velocity.X, velocity.Y, 0.2)
                     End If
 
                     If Player.Character.isSwimming Then
-                        Native.Function.Call("SET_CHAR_VELOCITY", Player.Character, velocity2.X, velocity2.Y, 2.0)
+                        Native.Function.Call("SET_CHAR_VELOCITY", Player.Character, velocity.X, velocity.Y, 2.0)
                     End If
                 End If
 
@@ -1234,13 +1234,13 @@ Public Class NewFlash : Inherits Script
     ''' zero, so an entity at the exact centre gets no force instead of NaN components.
     ''' </summary>
     Private Function NormalizeVector(vector As Vector3) As Vector3
-        Dim residual As Single = CSng(Math.Sqrt(vector.X * vector.X + vector.Y * vector.Y + vector.Z * vector.Z))
+        Dim length As Single = CSng(Math.Sqrt(vector.X * vector.X + vector.Y * vector.Y + vector.Z * vector.Z))
 
-        If residual = 0.0F Then
+        If length = 0.0F Then
             Return New Vector3(0.0F, 0.0F, 0.0F)
         End If
 
-        Return New Vector3(vector.X / residual, vector.Y / residual, vector.Z / residual)
+        Return New Vector3(vector.X / length, vector.Y / length, vector.Z / length)
     End Function
 
 End Class
