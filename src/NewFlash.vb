@@ -413,9 +413,9 @@ Public Class NewFlash : Inherits Script
                             ' which means near the line ahead. Example: 10 ahead and 1 to the
                             ' side gives a distance of about 10.05 and an offset of about 1.0,
                             ' so it is hit.
-                            Dim distance As Double = ped.Position.DistanceTo(Player.Character.Position)
+                            Dim distance As Single = ped.Position.DistanceTo(Player.Character.Position)
                             Dim aimPoint As Vector3 = Player.Character.Position +
-                                Player.Character.Direction * CSng(distance)
+                                Player.Character.Direction * distance
                             If ped.Position.DistanceTo(aimPoint) < 1.75 Then
                                 ped.ForceRagdoll(2000, True)
                                 ped.ApplyForce(Vector3.Multiply(Player.Character.Direction, 1.5F))
@@ -507,9 +507,9 @@ Public Class NewFlash : Inherits Script
                     For Each o As GTA.Object In objectsToTarget
 
                         If Exists(o) Then
-                            Dim distance As Double = o.Position.DistanceTo(Player.Character.Position)
+                            Dim distance As Single = o.Position.DistanceTo(Player.Character.Position)
                             Dim aimPoint As Vector3 = Player.Character.Position +
-                                Player.Character.Direction * CSng(distance)
+                                Player.Character.Direction * distance
 
                             If o.Position.DistanceTo(aimPoint) < 1.75 Then
                                 ' Detached first so attached objects can be moved by the
@@ -660,7 +660,7 @@ Public Class NewFlash : Inherits Script
         Next
 
         ' Objects 
-        For Each [object] As Object In World.GetAllObjects()
+        For Each [object] As GTA.Object In World.GetAllObjects()
             Dim distance As Single = center.DistanceTo([object].Position)
 
             If distance <= radius * 5.0F Then
@@ -670,7 +670,7 @@ Public Class NewFlash : Inherits Script
         Next
 
         ' Vehicles 
-        For Each vehicle As Object In World.GetAllVehicles()
+        For Each vehicle As Vehicle In World.GetAllVehicles()
             Dim distance As Single = center.DistanceTo(vehicle.Position)
 
             If distance <= radius * 5.0F Then
@@ -920,15 +920,13 @@ Public Class NewFlash : Inherits Script
         End If
         If FlashOn Then
 
-            Dim PedArmor As Integer = Player.Character.Armor
-            Dim PedHealth As Integer = Player.Character.Health
             ' Each check reads the value before adding. Regen stops once 100 is reached and
             ' leaves higher values alone.
-            If Player.Character.isAlive AndAlso PedArmor < 100 Then
+            If Player.Character.isAlive AndAlso Player.Character.Armor < 100 Then
                 Player.Character.Armor += 1.05
             End If
 
-            If Player.Character.isAlive AndAlso PedHealth < 100 Then
+            If Player.Character.isAlive AndAlso Player.Character.Health < 100 Then
                 Player.Character.Health += 0.85
             End If
 
