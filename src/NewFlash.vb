@@ -149,8 +149,8 @@ Public Class NewFlash : Inherits Script
         Barry = Settings.GetValueKey("ArmorKey", "Main", Keys.B)
         UseFlashModel = Settings.GetValueKey("UseFlashModel", "Main", "1") = "1"
         ' Read as a key value, so the stored number is used as an integer multiplier for the
-        ' run force. Keys.XButton2 has the value 6, which matches the default written above.
-        Speed = Settings.GetValueKey("Speed", "General", Keys.XButton2)
+        ' run force. The fallback 6 matches the default written above.
+        Speed = Settings.GetValueKey("Speed", "General", 6)
         FlashTime = Settings.GetValueKey("FlashTime", "General", Keys.R)
         WindPowers = Settings.GetValueKey("WindPowers", "General", Keys.T)
         Tornado = Settings.GetValueKey("Tornado", "General", Keys.G)
@@ -1151,7 +1151,7 @@ Public Class NewFlash : Inherits Script
                 End If
 
                 ' Degrees to radians (pi / 180), so 90 degrees gives about 1.5708.
-                Dim radian As Double = 0.017453292519943295 * angle
+                Dim radian As Double = Math.PI / 180.0 * angle
                 ' Places the player on a circle of radius 2.75 around the centre captured when
                 ' the tornado started. At angle 0 that is centre.X + 2.75, centre.Y. Z stays
                 ' at the centre height the whole time.
